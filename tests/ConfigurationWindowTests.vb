@@ -1,3 +1,5 @@
+Imports System.IO
+Imports System.Net.Sockets
 Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports Xunit
@@ -72,6 +74,45 @@ Public Class ConfigurationWindowTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ApplyStartsTheStoppedServiceAndRestartsTheRunningOne()
+        Dim port As Integer = FreePort()
+        Using form As fenleriocfg.Form1 = OpenForm()
+            Field(Of TextBox)(form, "txtPort").Text = port.ToString()
+            Field(Of TextBox)(form, "txtPW").Text = "secret"
+            Assert.Equal({"The configuration has been saved." & vbCrLf & vbCrLf & "The service is not currently running - start it now?",
+                          "The service has been started with the new configuration"}, ClickApply(form, DialogResult.Yes))
+            Try
+                Assert.Equal("FENLERI", Challenge(port))
+                port = FreePort()
+                Field(Of TextBox)(form, "txtPort").Text = port.ToString()
+                Assert.Equal({"The service has been restarted with the new configuration"}, ClickApply(form))
+                Assert.Equal("FENLERI", Challenge(port))
+            Finally
+                ' Stopped by its process id as mono-service is stopped, so that it removes its lock file.
+                Dim service As Process = Process.GetProcessById(CInt(File.ReadAllText("/tmp/fenlerio.exe.lock")))
+                Process.Start("kill", "-TERM " & service.Id).WaitForExit()
+                service.WaitForExit(10000)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>The tag of the challenge that the service sends on the port, once it listens there.</summary>
+    Private Function Challenge(ByVal port As Integer) As String
+        Dim packet(23) As Byte
+        For tries As Integer = 1 To 40
+            Try
+                Using client As New TcpClient("127.0.0.1", port)
+                    client.GetStream().Read(packet, 0, 24)
+                End Using
+                Exit For
+            Catch ex As SocketException
+                Threading.Thread.Sleep(250)
+            End Try
+        Next
+        Return Text.Encoding.ASCII.GetString(packet, 0, 7)
+    End Function
 
     <Fact>
     Public Sub WindowOpensWhenTheProgramStarts()
