@@ -67,6 +67,7 @@ Public Class ClientConn
       Sock.Close()
     Catch
     End Try
+    If proc IsNot Nothing Then proc.Dispose()
   End Sub
 
 #End Region
@@ -360,6 +361,7 @@ Public Class ClientConn
     If ConsoleMode Then
       Console.WriteLine("Executing: dnscmd.exe " & params)
     End If
+    If proc IsNot Nothing Then proc.Dispose()
     proc = New Process
     proc.StartInfo.UseShellExecute = False
     proc.StartInfo.ErrorDialog = False
