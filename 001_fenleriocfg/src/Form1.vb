@@ -152,69 +152,73 @@ Public Class Form1
         Dim st As ServiceProcess.ServiceControllerStatus
 
         Try
-            sc = New ServiceProcess.ServiceController(svcName)
-            st = sc.Status
-        Catch ex As Exception
-            MessageBox.Show("Error connecting to the service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Exit Sub
-        End Try
-
-        ' Any status other than Running, including pending states, goes to the start prompt.
-        If st = ServiceProcess.ServiceControllerStatus.Running Then
             Try
-                sc.Stop()
+                sc = New ServiceProcess.ServiceController(svcName)
+                st = sc.Status
             Catch ex As Exception
-                MessageBox.Show("Could not stop service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Error connecting to the service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End Try
 
-            Try
-                ' Start must not be called until the service has fully stopped. WaitForStatus
-                ' throws if one minute passes first, and that case is reported as a timeout.
-                sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, New TimeSpan(0, 1, 0))
-            Catch ex As Exception
-                MessageBox.Show("Timeout waiting for service to stop", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Sub
-            End Try
+            ' Any status other than Running, including pending states, goes to the start prompt.
+            If st = ServiceProcess.ServiceControllerStatus.Running Then
+                Try
+                    sc.Stop()
+                Catch ex As Exception
+                    MessageBox.Show("Could not stop service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Exit Sub
+                End Try
 
-            Try
-                sc.Start()
-            Catch ex As Exception
-                MessageBox.Show("Could not start service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Sub
-            End Try
+                Try
+                    ' Start must not be called until the service has fully stopped. WaitForStatus
+                    ' throws if one minute passes first, and that case is reported as a timeout.
+                    sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, New TimeSpan(0, 1, 0))
+                Catch ex As Exception
+                    MessageBox.Show("Timeout waiting for service to stop", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Exit Sub
+                End Try
 
-            Try
-                sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, New TimeSpan(0, 1, 0))
-            Catch ex As Exception
-                MessageBox.Show("Timeout waiting for service to start", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Sub
-            End Try
+                Try
+                    sc.Start()
+                Catch ex As Exception
+                    MessageBox.Show("Could not start service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Exit Sub
+                End Try
 
-            MessageBox.Show("The service has been restarted with the new configuration", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Try
+                    sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, New TimeSpan(0, 1, 0))
+                Catch ex As Exception
+                    MessageBox.Show("Timeout waiting for service to start", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Exit Sub
+                End Try
 
-        Else
-            r = MessageBox.Show("The configuration has been saved." & vbCrLf & vbCrLf & "The service is not currently running - start it now?", Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If r = Windows.Forms.DialogResult.No Then
-                Exit Sub
+                MessageBox.Show("The service has been restarted with the new configuration", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+
+            Else
+                r = MessageBox.Show("The configuration has been saved." & vbCrLf & vbCrLf & "The service is not currently running - start it now?", Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+                If r = Windows.Forms.DialogResult.No Then
+                    Exit Sub
+                End If
+
+                Try
+                    sc.Start()
+                Catch ex As Exception
+                    MessageBox.Show("Could not start service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Exit Sub
+                End Try
+
+                Try
+                    sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, New TimeSpan(0, 1, 0))
+                Catch ex As Exception
+                    MessageBox.Show("Timeout waiting for service to start", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Exit Sub
+                End Try
+
+                MessageBox.Show("The service has been started with the new configuration", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
-
-            Try
-                sc.Start()
-            Catch ex As Exception
-                MessageBox.Show("Could not start service:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Sub
-            End Try
-
-            Try
-                sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, New TimeSpan(0, 1, 0))
-            Catch ex As Exception
-                MessageBox.Show("Timeout waiting for service to start", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Sub
-            End Try
-
-            MessageBox.Show("The service has been started with the new configuration", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
-        End If
+        Finally
+            If sc IsNot Nothing Then sc.Dispose()
+        End Try
     End Sub
 
     ''' <summary>

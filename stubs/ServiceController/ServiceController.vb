@@ -13,6 +13,7 @@ Namespace ServiceProcess
     End Enum
 
     Public Class ServiceController
+        Inherits System.ComponentModel.Component
         Private ReadOnly ServiceName As String
         Private ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
 
@@ -33,13 +34,17 @@ Namespace ServiceProcess
             Dim info As New ProcessStartInfo("mono-service", ServiceName & ".exe")
             info.UseShellExecute = False
             info.WorkingDirectory = Folder
-            Process.Start(info).WaitForExit()
+            Using host As Process = Process.Start(info)
+                host.WaitForExit()
+            End Using
         End Sub
 
         Public Sub [Stop]()
             Dim pid As Integer = ProcessId()
             If pid = 0 Then Throw New InvalidOperationException("Cannot stop " & ServiceName & " service on computer '.'.")
-            Process.Start("kill", "-TERM " & pid).WaitForExit()
+            Using kill As Process = Process.Start("kill", "-TERM " & pid)
+                kill.WaitForExit()
+            End Using
         End Sub
 
         Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus, ByVal timeout As TimeSpan)
@@ -56,7 +61,9 @@ Namespace ServiceProcess
             Dim pid As Integer
             If Not File.Exists(lockFile) OrElse Not Integer.TryParse(File.ReadAllText(lockFile).Trim(), pid) Then Return 0
             Try
-                Return If(Process.GetProcessById(pid).HasExited, 0, pid)
+                Using service As Process = Process.GetProcessById(pid)
+                    Return If(service.HasExited, 0, pid)
+                End Using
             Catch ex As ArgumentException
                 Return 0
             End Try
