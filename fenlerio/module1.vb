@@ -56,7 +56,7 @@ Module Module1
 
             If MyRegKey Is Nothing Then
                 If ConsoleMode Then
-                    Console.WriteLine("Cannot start - No configuration found in registry - run ""fenlerio-cfg.exe"" to configure", EventLogEntryType.Error)
+                    Console.WriteLine("Cannot start - No configuration found in registry - run ""fenlerio-cfg.exe"" to configure")
                 Else
                     EventLog.WriteEntry("fenlerio", "Could not start fenlerio service - No configuration found in registry - run ""fenlerio-cfg.exe"" to configure", EventLogEntryType.Error)
                 End If
