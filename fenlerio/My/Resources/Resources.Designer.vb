@@ -5,7 +5,7 @@ Option Explicit On
 Namespace My.Resources
     
     '''<summary>
-    '''  Funkcja fortyfikacyjna s√≥u≈ºce do wyszukiwania zlokalizowanych zasob√≥w itp.
+    '''  Funkcja fortyfikacyjna sóużce do wyszukiwania zlokalizowanych zasobów itp.
     '''</summary>
     <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
@@ -18,7 +18,7 @@ Namespace My.Resources
         Private resourceCulture As Global.System.Globalization.CultureInfo
         
         '''<summary>
-        '''  Zwraca buforowane wystƒÖpienie ResourceManager u≈ºywane przez tƒô klasƒô.
+        '''  Zwraca buforowane wystąpienie ResourceManager używane przez tę klasę.
         '''</summary>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
         Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
@@ -32,8 +32,8 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Przes≈Çania w≈Ça≈õciwo≈õƒá CurrentUICulture bie≈ºƒÖcego wƒÖtku dla wszystkich
-        '''  przeszukiwania zasob√≥w za pomocƒÖ tej klasy zasob√≥w fortyfikacji.
+        '''  Przesłania właściwość CurrentUICulture bieżącego wątku dla wszystkich
+        '''  przeszukiwania zasobów za pomocą tej klasy zasobów fortyfikacji.
         '''</summary>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
         Friend Property Culture() As Global.System.Globalization.CultureInfo
