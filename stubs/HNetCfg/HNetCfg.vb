@@ -38,7 +38,7 @@ Public Class FwProfile
     Public ReadOnly AuthorizedApplications As New FwAuthorizedApplications
 End Class
 
-''' <summary>The values of one firewall key, one a rule or program.</summary>
+''' <summary>The values of one firewall key, one value a rule or program.</summary>
 Public MustInherit Class FirewallList
     Private Const Policy As String = "SYSTEM\CurrentControlSet\Services\SharedAccess\Parameters\FirewallPolicy\"
     Private ReadOnly Key As String
